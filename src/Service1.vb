@@ -129,7 +129,7 @@ Public Class Service1
             subKey.SetValue("", "Microsoft-Windows-PrintService/Operational")
             ObjRegistryKey.Close()
             subKey.Close()
-        Catch ex As Security.SecurityException
+        Catch ex As System.Security.SecurityException
             errorlog.WriteEntry(ex.ToString, EventLogEntryType.Error)
         End Try
     End Sub
