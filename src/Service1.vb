@@ -253,10 +253,11 @@ Public Class Service1
                     ' Paper size is not read from the event log, so this path always stores an
                     ' empty paper size.
                     AddPrintJobDetails("TimerLog", JobIdentifier, Filename, PrinterDeviceName, pages, UserName, hostIp, HostMachineName, PPaperSize, ColorTemp)
-                    ' Both values are reset after each job so the next 307 entry cannot reuse this
-                    ' job's copy count.
+                    ' These values are reset after each job so the next 307 entry cannot reuse this
+                    ' job's copy count or colour.
                     InstanceId = False
                     Copiesno = 0
+                    ColorTemp = ""
                 End If
 
             Next
@@ -279,6 +280,7 @@ Public Class Service1
 
             ' here we are calling another method to log the JOB Details
             GetJobDetails(DirectCast(sender, PrinterMonitorComponent).PrintJobs)
+            GetPrintEventLogs()
         Catch ex As System.Exception
             errorlog.WriteEntry(ex.ToString(), EventLogEntryType.Error)
 
@@ -317,6 +319,7 @@ Public Class Service1
 
         Try
             errorlog.WriteEntry(" Starting GetPrintEventLogs", EventLogEntryType.Information)
+            CopiesCount = 0
 
             'wait till the time  the specified record id found
             For i As Integer = 0 To 10 Step 1
