@@ -1,0 +1,36 @@
+-- The print tracker's database: the saved print jobs and the procedure the service calls.
+CREATE DATABASE IF NOT EXISTS KHPrintTracker;
+USE KHPrintTracker;
+
+CREATE TABLE IF NOT EXISTS PrintJobDetails (
+  Id INT AUTO_INCREMENT PRIMARY KEY,
+  CaseCode VARCHAR(50),
+  Handler VARCHAR(50),
+  JobId VARCHAR(50),
+  FileName VARCHAR(500),
+  DeviceName VARCHAR(255),
+  NoOfPages INT,
+  LoggedInUser VARCHAR(255),
+  Status VARCHAR(50),
+  SystemIP VARCHAR(64),
+  MachineName VARCHAR(255),
+  PageSize VARCHAR(50),
+  PrintColor VARCHAR(10),
+  SavedOn DATETIME DEFAULT CURRENT_TIMESTAMP
+);
+
+DELIMITER //
+CREATE OR REPLACE PROCEDURE ky_NETCONInsertPrintJobDetails(
+  CASECODE VARCHAR(50), HANDLER VARCHAR(50), JOBID VARCHAR(50), FILENAME VARCHAR(500),
+  DEVICENAME VARCHAR(255), NOOFPAGES INT, LOGGEDINUSER VARCHAR(255), FUNCTIONNAME VARCHAR(20),
+  STATUS VARCHAR(50), SYSTEMIP VARCHAR(64), MACHINENAME VARCHAR(255), PageSize VARCHAR(50),
+  PrintColor VARCHAR(10))
+BEGIN
+  IF FUNCTIONNAME = 'Insert' THEN
+    INSERT INTO PrintJobDetails (CaseCode, Handler, JobId, FileName, DeviceName, NoOfPages, LoggedInUser,
+      Status, SystemIP, MachineName, PageSize, PrintColor)
+    VALUES (CASECODE, HANDLER, JOBID, FILENAME, DEVICENAME, NOOFPAGES, LOGGEDINUSER,
+      STATUS, SYSTEMIP, MACHINENAME, PageSize, PrintColor);
+  END IF;
+END//
+DELIMITER ;
