@@ -51,7 +51,7 @@ Public Class PrinterMonitorComponent
             If ids <> lastIds Then
                 lastIds = ids
                 Dim page As PageSettings = New PrinterSettings With {.PrinterName = printerName}.DefaultPageSettings
-                        For Each job As PrintJob In jobs.Values
+                For Each job As PrintJob In jobs.Values
                     job.PaperKind = page.PaperSize.Kind
                     job.Color = page.Color
                 Next
