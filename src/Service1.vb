@@ -263,6 +263,8 @@ Public Class Service1
             Next
         Catch ex As System.Exception
             Timerlogevents.WriteEntry(ex.ToString(), EventLogEntryType.Error)
+        Finally
+            PrintTrackerEventlogs.Dispose()
         End Try
 
     End Sub
@@ -392,6 +394,8 @@ Public Class Service1
         Catch ex As System.Exception
             errorlog.WriteEntry(ex.ToString() + " IsRecordFound: " + isRecordFound.ToString(), EventLogEntryType.Error)
 
+        Finally
+            EventLogs.Dispose()
         End Try
     End Sub
 
@@ -403,46 +407,47 @@ Public Class Service1
             Dim dataConn As String = ""
             dataConn = System.Configuration.ConfigurationManager.ConnectionStrings("KHPrintTrackerServerConn").ConnectionString.ToString()
 
-            Dim con As OleDbConnection = New OleDbConnection(dataConn)
-            con.Open()
+            Using con As OleDbConnection = New OleDbConnection(dataConn)
+                con.Open()
 
-            errorlog.WriteEntry("AddPrintJobDetails: In Insert function- Server, JOBID: " + JobIdentifier + " From where: " + FromWhere, EventLogEntryType.Information)
+                errorlog.WriteEntry("AddPrintJobDetails: In Insert function- Server, JOBID: " + JobIdentifier + " From where: " + FromWhere, EventLogEntryType.Information)
 
-            ' OLE DB passes stored procedure parameters by position, not by name, so this order
-            ' must match the parameter order of the procedure.
-            Dim sqlParams() As OleDbParameter = {
-             New OleDbParameter("@CASECODE", ""),
-            New OleDbParameter("@HANDLER", ""),
-            New OleDbParameter("@JOBID", JobIdentifier),
-            New OleDbParameter("@FILENAME", file),
-            New OleDbParameter("@DEVICENAME", device),
-            New OleDbParameter("@NOOFPAGES", Convert.ToInt32(PagesNo.ToString())),
-            New OleDbParameter("@LOGGEDINUSER", user),
-            New OleDbParameter("@FUNCTION", "Insert"),
-            New OleDbParameter("@STATUS", ""),
-            New OleDbParameter("@SYSTEMIP", ip),
-            New OleDbParameter("@MACHINENAME", machine),
-            New OleDbParameter("@PageSize", pagesize),
-            New OleDbParameter("@PrintColor", colorproperty)
-        }
-
-
-            Dim cmd As New OleDbCommand("ky_NETCONInsertPrintJobDetails", con)
-            cmd.CommandType = CommandType.StoredProcedure
+                ' OLE DB passes stored procedure parameters by position, not by name, so this order
+                ' must match the parameter order of the procedure.
+                Dim sqlParams() As OleDbParameter = {
+                 New OleDbParameter("@CASECODE", ""),
+                New OleDbParameter("@HANDLER", ""),
+                New OleDbParameter("@JOBID", JobIdentifier),
+                New OleDbParameter("@FILENAME", file),
+                New OleDbParameter("@DEVICENAME", device),
+                New OleDbParameter("@NOOFPAGES", Convert.ToInt32(PagesNo.ToString())),
+                New OleDbParameter("@LOGGEDINUSER", user),
+                New OleDbParameter("@FUNCTION", "Insert"),
+                New OleDbParameter("@STATUS", ""),
+                New OleDbParameter("@SYSTEMIP", ip),
+                New OleDbParameter("@MACHINENAME", machine),
+                New OleDbParameter("@PageSize", pagesize),
+                New OleDbParameter("@PrintColor", colorproperty)
+            }
 
 
-            ' The bound 12 covers all thirteen parameters above; it must change together with the
-            ' array.
-            For i = 0 To 12
-                cmd.Parameters.Add(sqlParams(i))
-            Next
+                Dim cmd As New OleDbCommand("ky_NETCONInsertPrintJobDetails", con)
+                cmd.CommandType = CommandType.StoredProcedure
 
-            errorlog.WriteEntry("AddPrintJobDetails: JOBID: " + JobIdentifier + " Filename: " + file + " Devicename: " + device + " noofpages: " + PagesNo +
-                   " loggedinuser: " + user + " Machine Name: " + machine, EventLogEntryType.Information)
 
-            Dim intReturn As Integer = cmd.ExecuteNonQuery()
-            con.Close()
-            errorlog.WriteEntry("AddPrintJobDetails: Details saved Server, JOBID: " + JobIdentifier + " intReturn : " + intReturn.ToString(), EventLogEntryType.Information)
+                ' The bound 12 covers all thirteen parameters above; it must change together with the
+                ' array.
+                For i = 0 To 12
+                    cmd.Parameters.Add(sqlParams(i))
+                Next
+
+                errorlog.WriteEntry("AddPrintJobDetails: JOBID: " + JobIdentifier + " Filename: " + file + " Devicename: " + device + " noofpages: " + PagesNo +
+                       " loggedinuser: " + user + " Machine Name: " + machine, EventLogEntryType.Information)
+
+                Dim intReturn As Integer = cmd.ExecuteNonQuery()
+                con.Close()
+                errorlog.WriteEntry("AddPrintJobDetails: Details saved Server, JOBID: " + JobIdentifier + " intReturn : " + intReturn.ToString(), EventLogEntryType.Information)
+            End Using
 
         Catch ex As System.Exception
             errorlog.WriteEntry(ex.ToString() + " JobID: " + JobIdentifier.ToString(), EventLogEntryType.Error)

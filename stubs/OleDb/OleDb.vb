@@ -5,6 +5,7 @@ Imports MySqlConnector
 Namespace Global.System.Data.OleDb
 
     Public Class OleDbConnection
+        Implements IDisposable
         Friend ReadOnly Connection As MySqlConnection
 
         ' The OLE DB connection string less its Provider key.
@@ -20,6 +21,10 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             Connection.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Connection.Dispose()
         End Sub
     End Class
 
