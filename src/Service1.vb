@@ -339,7 +339,10 @@ Public Class Service1
 
             'after the loop execution, inspect and verify whether the database has to be written 
             'For the specified JOBID found in evetlog, save the data to database 
+            ' The flag is cleared here, not by the timer's saves, so a sweep cannot lose the job
+            ' found above; the next search starts fresh even when this insert throws.
             If isRecordFound Then
+                isRecordFound = False
                 AddPrintJobDetails("Print Job Collection", JobId, fileName, deviceName, NoOfPages, loggedinUser, SystemIP, Machinename, PaperSize, IsColorPrinter)
             End If
         Catch ex As System.Exception
@@ -401,9 +404,6 @@ Public Class Service1
 
     Private Sub AddPrintJobDetails(ByVal FromWhere As String, ByVal JobIdentifier As String, ByVal file As String, ByVal device As String, ByVal PagesNo As String, ByVal user As String, ByVal ip As String, ByVal machine As String, ByVal pagesize As String, ByVal colorproperty As String)
         Try
-            ' The flag is cleared before anything can fail, so the next poll starts fresh even
-            ' when this insert throws.
-            isRecordFound = False
             Dim dataConn As String = ""
             dataConn = System.Configuration.ConfigurationManager.ConnectionStrings("KHPrintTrackerServerConn").ConnectionString.ToString()
 
