@@ -208,13 +208,13 @@ Public Class Service1
                 ' check for instance id is equal to print service eventlog start code 
                 If entry.InstanceId = 307 Then
                     Timerlogevents.WriteEntry("307 event found in TimerLog ", EventLogEntryType.Information)
-                    JobIdentifier = Convert.ToString(entry.ReplacementStrings(0)) 'jobtrack identifier
-                    Filename = Convert.ToString(entry.ReplacementStrings(1)) 'file name
-                    UserName = Convert.ToString(entry.ReplacementStrings(2)) 'user name
-                    HostMachineName = Convert.ToString(entry.ReplacementStrings(3)) 'Host machine Name
-                    PrinterDeviceName = Convert.ToString(entry.ReplacementStrings(4)) ' printer name
-                    pages = Convert.ToString(entry.ReplacementStrings(7)) ' no of pages
-                    hostIp = Convert.ToString(entry.ReplacementStrings(5)) ' machine ip
+                    JobIdentifier = entry.ReplacementStrings(0) 'jobtrack identifier
+                    Filename = entry.ReplacementStrings(1) 'file name
+                    UserName = entry.ReplacementStrings(2) 'user name
+                    HostMachineName = entry.ReplacementStrings(3) 'Host machine Name
+                    PrinterDeviceName = entry.ReplacementStrings(4) ' printer name
+                    pages = entry.ReplacementStrings(7) ' no of pages
+                    hostIp = entry.ReplacementStrings(5) ' machine ip
                     timegenerated = entry.TimeGenerated ' Submitted Time
                     InstanceId = True
                     ' check for color printig
@@ -223,14 +223,14 @@ Public Class Service1
                     ' any later match for that id is ignored because of Exit For.
                     For Each entry1 As EventLogEntry In PrintJobeight
                         If entry1.InstanceId = 805 Then
-                            If JobIdentifier = Convert.ToString(entry1.ReplacementStrings(0)) Then
+                            If JobIdentifier = entry1.ReplacementStrings(0) Then
                                 Timerlogevents.WriteEntry("805 event temp job details, JOBID: " + JobIdentifier.ToString(), EventLogEntryType.Information)
-                                Copiesno = Convert.ToInt32(Convert.ToString(entry1.ReplacementStrings(7)))  'copies
+                                Copiesno = Convert.ToInt32(entry1.ReplacementStrings(7))  'copies
                                 Timerlogevents.WriteEntry("805 event in Timerlog: Copies Count " + Copiesno.ToString(), EventLogEntryType.Information)
                                 ' Only the value "2" in the fourth field is treated as colour; any
                                 ' other value, or no matching 805 event, leaves the job recorded
                                 ' as not colour.
-                                If Convert.ToString(entry1.ReplacementStrings(3)) = "2" Then  ' color print
+                                If entry1.ReplacementStrings(3) = "2" Then  ' color print
                                     ColorTemp = True
                                     Timerlogevents.WriteEntry("805 event in Timerlog: Color " + ColorTemp.ToString(), EventLogEntryType.Information)
                                 Else
@@ -302,11 +302,11 @@ Public Class Service1
             ' Last() throws InvalidOperationException on an empty collection, which is logged
             ' below as information rather than as an error.
             JobId = Printjobs.Last().Value.JobId.ToString()
-            fileName = Printjobs.Last().Value.Document.ToString()
-            deviceName = Printjobs.Last().Value.PrinterName.ToString()
+            fileName = Printjobs.Last().Value.Document
+            deviceName = Printjobs.Last().Value.PrinterName
             PaperSize = Printjobs.Last().Value.PaperKind.ToString()
-            IsColorPrinter = Printjobs.Last().Value.Color.ToString()
-            loggedinUser = Printjobs.Last().Value.UserName.ToString()
+            IsColorPrinter = Printjobs.Last().Value.Color
+            loggedinUser = Printjobs.Last().Value.UserName
         Catch ex As InvalidOperationException
             errorlog.WriteEntry("In Exception", EventLogEntryType.Information)
         Catch ex As System.Exception
@@ -372,18 +372,18 @@ Public Class Service1
                 If entry.InstanceId = 307 Then
                     If entry.ReplacementStrings(0) = JobId Then
                         isRecordFound = True
-                        loggedinUser = Convert.ToString(entry.ReplacementStrings(2))
-                        Machinename = Convert.ToString(entry.ReplacementStrings(3))
-                        deviceName = Convert.ToString(entry.ReplacementStrings(4))
-                        NoOfPages = Convert.ToString(entry.ReplacementStrings(7)) 'No of pages
-                        SystemIP = Convert.ToString(entry.ReplacementStrings(5))
+                        loggedinUser = entry.ReplacementStrings(2)
+                        Machinename = entry.ReplacementStrings(3)
+                        deviceName = entry.ReplacementStrings(4)
+                        NoOfPages = entry.ReplacementStrings(7) 'No of pages
+                        SystemIP = entry.ReplacementStrings(5)
                         timegenerated = entry.TimeGenerated
                     End If
                 End If
 
                 If entry.InstanceId = 805 Then
                     If entry.ReplacementStrings(0) = JobId Then
-                        CopiesCount = Convert.ToInt32(Convert.ToString(entry.ReplacementStrings(7)))
+                        CopiesCount = Convert.ToInt32(entry.ReplacementStrings(7))
                     End If
                 End If
             Next
