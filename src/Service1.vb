@@ -177,7 +177,7 @@ Public Class Service1
 
         Dim PrintTrackerEventlogs As New EventLog()
         Dim Copiesno As Integer = 0
-        Dim InstanceId As Boolean = False
+        Dim isJobFound As Boolean = False
         Dim JobIdentifier, UserName, HostMachineName, hostIp, pages, PrinterDeviceName As String
         Dim Filename, PPaperSize As String
         Dim ColorTemp As String = ""
@@ -216,7 +216,7 @@ Public Class Service1
                     pages = entry.ReplacementStrings(7) ' no of pages
                     hostIp = entry.ReplacementStrings(5) ' machine ip
                     timegenerated = entry.TimeGenerated ' Submitted Time
-                    InstanceId = True
+                    isJobFound = True
                     ' check for color printig
                     Timerlogevents.WriteEntry("307 event job details, JOBID: " + JobIdentifier.ToString(), EventLogEntryType.Information)
                     ' The first 805 event with the same job id supplies copies and colour mode;
@@ -243,7 +243,7 @@ Public Class Service1
                     Next
                 End If
 
-                If InstanceId Then
+                If isJobFound Then
                     ' An Integer compared with Nothing is compared with zero, so pages are
                     ' multiplied only when an 805 event gave a non-zero copy count, e.g. 5 pages ×
                     ' 2 copies gives "10".
@@ -255,7 +255,7 @@ Public Class Service1
                     AddPrintJobDetails("TimerLog", JobIdentifier, Filename, PrinterDeviceName, pages, UserName, hostIp, HostMachineName, PPaperSize, ColorTemp)
                     ' These values are reset after each job so the next 307 entry cannot reuse this
                     ' job's copy count or colour.
-                    InstanceId = False
+                    isJobFound = False
                     Copiesno = 0
                     ColorTemp = ""
                 End If
