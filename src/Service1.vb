@@ -360,14 +360,14 @@ Public Class Service1
             EventLogs.Log = "Microsoft-Windows-PrintService/Operational"
             EventLogs.MachineName = "."
 
-            Dim mySevenUptoSevenLogsImpact As List(Of Object)
+            Dim printJobEntries As List(Of Object)
             ' Both event types are read in one pass over the last five minutes, so a 307 event and
             ' its 805 event can be matched within the same pass.
-            mySevenUptoSevenLogsImpact = (From t In EventLogs.Entries Where (t.InstanceID = 307 Or t.InstanceID = 805) And t.TimeGenerated >= DateTime.Now.AddMinutes(-5)).ToList()
+            printJobEntries = (From t In EventLogs.Entries Where (t.InstanceID = 307 Or t.InstanceID = 805) And t.TimeGenerated >= DateTime.Now.AddMinutes(-5)).ToList()
 
             errorlog.WriteEntry("In IterateEventLogEntries Server: JOBID Passed - " + JobId, EventLogEntryType.Information)
 
-            For Each entry As System.Diagnostics.EventLogEntry In mySevenUptoSevenLogsImpact
+            For Each entry As System.Diagnostics.EventLogEntry In printJobEntries
                 ' check for instance id is equal to print service eventlog start code 
                 If entry.InstanceId = 307 Then
                     If entry.ReplacementStrings(0) = JobId Then
